@@ -15,10 +15,7 @@ namespace SharedObjects
 
       public int Add(Employee emp)
       {
-         List.Add(emp);
-         // Returns 0 for every add rather than the new item's index, so callers cannot use it to
-         // locate the item.
-         return 0;
+         return List.Add(emp);
       }
 
       public void Remove(Employee emp)

@@ -8,9 +8,7 @@ namespace SharedObjects
    {
       public int Add(Employee emp)
       {
-         List.Add(emp);
-         // Returns 0 for every add, not the new item's index.
-         return 0;
+         return List.Add(emp);
       }
 
       public void Remove(Employee emp)
