@@ -55,6 +55,7 @@ Public Class MSMQQueueMonitor
 
   Private Const MSGQUEUENOTFOUND As String = "Message  queue not found"
   Private Const MSGQUEUENOTSET As String = "Message  queue has not been set"
+  Private Const MSGLABELSNOTSET As String = "Target labels have not been set"
 
   <Description("Message queue to monitor")> _
   Public Property Queue() As MessageQueue
@@ -81,10 +82,14 @@ Public Class MSMQQueueMonitor
     If Not _running Then
       If Not (IsNothing(_queue)) AndAlso _
         MessageQueue.Exists(_queue.Path) Then
+        If IsNothing(_targetLabels) Then
+          Throw New InvalidOperationException(MSGLABELSNOTSET)
+        End If
         myTSS = New ThreadStart(AddressOf Start)
         _thread = New Thread(myTSS)
         _thread.Name = "Queue Monitor"
         _running = True
+        _cancel = False
         filter = New MessagePropertyFilter
         With filter
           .SetAll()
@@ -124,19 +129,26 @@ Public Class MSMQQueueMonitor
   Private Sub Start()
     Dim i As Integer
     Dim msg As Message
+    Dim found As Boolean
     If Not (IsNothing(_queue)) Then
       If System.Messaging.MessageQueue.Exists(_queue.Path) Then
         While Not _cancel
           Try
             msg = _queue.Peek(New TimeSpan(0, 0, 1))
             If Not (IsNothing(msg)) Then
+              found = False
               For i = 0 To _targetLabels.Split(","c).Length - 1
                 If msg.Label.ToLower.Equals(_targetLabels.Split(","c)(i).ToLower) Then
+                  found = True
                   msg = _queue.Receive(MessageQueueTransactionType.None)
                   msg.Formatter = _queue.Formatter
                   RaiseEvent MessageFound(msg)
                 End If
               Next
+              ' A message that no target label matches would stay at the head and block the rest.
+              If Not found Then
+                _queue.Receive(MessageQueueTransactionType.None)
+              End If
             End If
           Catch ex As MessageQueueException
             If ex.MessageQueueErrorCode <> _

@@ -6,7 +6,7 @@ Imports Xunit
 
 Public Class MSMQQueueMonitorTests
     <Fact>
-    Public Sub MonitorRaisesMessageFoundForATargetLabelAndTakesTheMessage()
+    Public Sub MonitorRaisesMessageFoundForATargetLabelAndTakesTheMessages()
         Dim queue As MessageQueue = NewQueue()
         Dim found As Message = Nothing
         Dim signal As New ManualResetEvent(False)
@@ -15,6 +15,7 @@ Public Class MSMQQueueMonitorTests
                                              found = message
                                              signal.Set()
                                          End Sub
+        MSMQQueueMonitor.SendMessageToQueue(queue, New EmployeeSearchResults)
         MSMQQueueMonitor.SendMessageToQueue(queue, New EmployeeSearchRequest With {.LastName = "Jones"})
         monitor.StartMonitoring()
         Try
