@@ -6,6 +6,7 @@ Module Module1
     Private WithEvents requestMonitor As MSMQQueueMonitor
     Private requestQueue As New MessageQueue(".\myrequestqueue")
     Private employees As New EmployeeTestCollection
+    Private requestFormatter As New BinaryFormatter With {.Binder = New SearchRequestBinder}
 
     Sub Main()
         Console.WriteLine("Starting Queue Monitor")
@@ -27,7 +28,7 @@ Module Module1
     End Sub
 
     Private Sub requestMonitor_MessageFound(ByVal message As System.Messaging.Message) Handles requestMonitor.MessageFound
-        Dim searchRequest As EmployeeSearchRequest = CType(message.Body, EmployeeSearchRequest)
+        Dim searchRequest As EmployeeSearchRequest = CType(requestFormatter.Deserialize(message.BodyStream), EmployeeSearchRequest)
         Dim isMatch As Boolean
         Dim hasCriteria As Boolean
         Dim results As EmployeeSearchResults
@@ -71,4 +72,16 @@ Module Module1
         message.ResponseQueue.Formatter = requestQueue.Formatter
         MSMQQueueMonitor.SendMessageToQueue(message.ResponseQueue, results, Nothing, message.Id)
     End Sub
+
+    ' Lets a request's body make no type but EmployeeSearchRequest.
+    Private Class SearchRequestBinder
+        Inherits SerializationBinder
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            If typeName <> GetType(EmployeeSearchRequest).FullName Then
+                Throw New SerializationException("A search request may not hold " & typeName)
+            End If
+            Return GetType(EmployeeSearchRequest)
+        End Function
+    End Class
 End Module

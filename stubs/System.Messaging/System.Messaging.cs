@@ -104,6 +104,7 @@ namespace System.Messaging
          }
       }
 
+      public Stream BodyStream => new MemoryStream(BodyBytes);
       public string Id { get; internal set; }
       public string Label { get; set; } = "";
       public string CorrelationId { get; set; }
