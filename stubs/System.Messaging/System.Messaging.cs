@@ -98,7 +98,7 @@ namespace System.Messaging
          {
             if (body == null && BodyBytes != null)
             {
-               body = Formatter.Read(new MemoryStream(BodyBytes));
+               body = Formatter.Read(BodyStream);
             }
             return body;
          }
