@@ -104,11 +104,10 @@ Public Class MSMQQueueMonitor
   <Browsable(False)> _
   Public ReadOnly Property QueueIsEmpty() As Boolean
     Get
-      Dim msg As Message
       If Not (IsNothing(_queue)) Then
         If System.Messaging.MessageQueue.Exists(_queue.Path) Then
           Try
-            msg = _queue.Peek(New TimeSpan(0))
+            _queue.Peek(TimeSpan.Zero)
             Return False
           Catch ex As MessageQueueException
             If ex.MessageQueueErrorCode = MessageQueueErrorCode.IOTimeout Then
